@@ -1,0 +1,4 @@
+Module AppPaths
+
+    Public StartupFilePath As String = Application.StartupPath & "\updateversion.xml"
+End Module

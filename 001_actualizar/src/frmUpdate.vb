@@ -1,0 +1,123 @@
+Imports System.IO
+Imports System.Net
+Imports System.Data.SQLite
+Public Class frmUpdate
+
+    ' Archivo con datos
+    Private dataFile As String
+
+    ' Objeto descarga
+    Private WithEvents Descarga As New WebClient
+
+    ' Super nombre :v
+    Dim NOMBRE_DE_EXTENSION As String = ""
+
+    Private Sub frmUpdate_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        StatusLabel.Text = ""
+        VersionLabel.Text = ""
+
+        If File.Exists(StartupFilePath) Then
+
+        Else
+            Application.Exit()
+
+            Exit Sub
+        End If
+        Eliminar(StartupFilePath)
+
+        If Trim(depurador.tipo) = "" Then
+            Me.Hide()
+            Application.Exit()
+
+            Exit Sub
+        End If
+        Me.Show()
+
+        If (depurador.tipo = "app") Then
+
+            mainPath = "apps/"
+            dataFile = "downloadapps.xml"
+
+            StatusLabel.Text = "App: " & depurador.version
+
+            datosDescarga = "upgradeversion.xml"
+        Else
+
+            Application.Exit()
+        End If
+
+        If Not VerificarConexion() Then
+
+            Application.Exit()
+
+            Exit Sub
+        End If
+
+        LeerXML()
+        Application.DoEvents()
+
+        VersionLabel.Text = "New update Available " & infoUpdate.product &
+            vbNewLine & "Version: " & infoUpdate.lastversion
+        StatusLabel.Text = infoUpdate.product
+
+        Try
+            ProgressBar.Show()
+
+            DescargarArchivo(dataFile, rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    Private Sub DescargarArchivo(ByVal STRfile As String, ByVal localFile As String)
+        Descarga.DownloadFileAsync(New Uri(STRfile), localFile)
+    End Sub
+
+    Private Sub Descarga_DownloadProgressChanged(sender As Object, e As DownloadProgressChangedEventArgs) Handles Descarga.DownloadProgressChanged
+        ProgressBar.Maximum = e.TotalBytesToReceive
+        ProgressBar.Value = e.BytesReceived
+
+        Application.DoEvents()
+
+        If e.ProgressPercentage = 100 Then
+
+            Try
+                If File.Exists(rutaDescarga & "/" & NOMBRE_DE_EXTENSION) Then
+
+                    UnZip(rutaDescarga & "/" & NOMBRE_DE_EXTENSION, rutaDescarga)
+
+                    File.Delete(rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
+
+                End If
+
+                Dim ficheroAQueDescomprimo As String = (rutaDescarga & "/" & infoUpdate.product) & ".7z"
+
+                Application.DoEvents()
+                Process.Start(ficheroAQueDescomprimo)
+
+                Return
+            Catch ex As Exception
+
+                Return
+            Finally
+                Application.Exit()
+            End Try
+
+        End If
+    End Sub
+
+    Private Sub frmUpdate_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+        If (depurador.tipo = "") Then
+            Me.Hide()
+            Close()
+        End If
+    End Sub
+
+    Private Sub btnCancelarUpdate_Click(sender As Object, e As EventArgs) Handles CloseButton.Click
+        Try
+            Application.Exit()
+        Catch
+        End Try
+    End Sub
+End Class
