@@ -10,14 +10,14 @@ Public Class frmUpdate
     Private WithEvents Descarga As New WebClient
 
     ' Super nombre :v
-    Dim NOMBRE_DE_EXTENSION As String = ""
+    Dim NOMBRE_DE_EXTENSION As String = "update.zip"
 
     Private Sub frmUpdate_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         StatusLabel.Text = ""
         VersionLabel.Text = ""
 
         If File.Exists(StartupFilePath) Then
-
+            LeerSolicitud()
         Else
             Application.Exit()
 
@@ -71,7 +71,7 @@ Public Class frmUpdate
     End Sub
 
     Private Sub DescargarArchivo(ByVal STRfile As String, ByVal localFile As String)
-        Descarga.DownloadFileAsync(New Uri(STRfile), localFile)
+        Descarga.DownloadFileAsync(New Uri(servidor & mainPath & STRfile), localFile)
     End Sub
 
     Private Sub Descarga_DownloadProgressChanged(sender As Object, e As DownloadProgressChangedEventArgs) Handles Descarga.DownloadProgressChanged
