@@ -92,12 +92,12 @@ namespace Lanvalor.WsDescarga
         }
 
         /// <summary>
-        /// Writes to output\namefile{serie}.zip, for example C:\out\pkg2.zip for the second
-        /// package. File.Create overwrites an existing file with that name.
+        /// Writes namefile{serie}.zip into the output folder, for example out/pkg2.zip for the
+        /// second package. File.Create overwrites an existing file with that name.
         /// </summary>
         private void ProcessFile(Stream package, int serie)
         {
-            using (FileStream fileStream = File.Create(this.outputpath + "\\" + this.filezip + serie.ToString() + ".zip"))
+            using (FileStream fileStream = File.Create(Path.Combine(this.outputpath, this.filezip + serie.ToString() + ".zip")))
             {
                 package.CopyTo(fileStream);
                 fileStream.Close();
