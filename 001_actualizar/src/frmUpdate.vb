@@ -78,8 +78,6 @@ Public Class frmUpdate
         ProgressBar.Maximum = e.TotalBytesToReceive
         ProgressBar.Value = e.BytesReceived
 
-        Application.DoEvents()
-
         If e.ProgressPercentage = 100 Then
 
             Try
