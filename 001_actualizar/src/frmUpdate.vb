@@ -44,6 +44,7 @@ Public Class frmUpdate
         Else
 
             Application.Exit()
+            Exit Sub
         End If
 
         If Not VerificarConexion() Then
@@ -65,7 +66,7 @@ Public Class frmUpdate
 
             DescargarArchivo(dataFile, rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -75,34 +76,36 @@ Public Class frmUpdate
     End Sub
 
     Private Sub Descarga_DownloadProgressChanged(sender As Object, e As DownloadProgressChangedEventArgs) Handles Descarga.DownloadProgressChanged
-        ProgressBar.Maximum = e.TotalBytesToReceive
-        ProgressBar.Value = e.BytesReceived
-
-        If e.ProgressPercentage = 100 Then
-
-            Try
-                If File.Exists(rutaDescarga & "/" & NOMBRE_DE_EXTENSION) Then
-
-                    UnZip(rutaDescarga & "/" & NOMBRE_DE_EXTENSION, rutaDescarga)
-
-                    File.Delete(rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
-
-                End If
-
-                Dim ficheroAQueDescomprimo As String = (rutaDescarga & "/" & infoUpdate.product) & ".7z"
-
-                Application.DoEvents()
-                Process.Start(ficheroAQueDescomprimo)
-
-                Return
-            Catch ex As Exception
-
-                Return
-            Finally
-                Application.Exit()
-            End Try
-
+        ' Sin Content-Length el total es -1 y no se sabe
+        If e.TotalBytesToReceive >= 0 Then
+            ProgressBar.Maximum = e.TotalBytesToReceive
+            ProgressBar.Value = e.BytesReceived
         End If
+    End Sub
+
+    ' El archivo está completo y cerrado sólo cuando termina la descarga
+    Private Sub Descarga_DownloadFileCompleted(sender As Object, e As ComponentModel.AsyncCompletedEventArgs) Handles Descarga.DownloadFileCompleted
+        Try
+            If File.Exists(rutaDescarga & "/" & NOMBRE_DE_EXTENSION) Then
+
+                UnZip(rutaDescarga & "/" & NOMBRE_DE_EXTENSION, rutaDescarga)
+
+                File.Delete(rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
+
+            End If
+
+            Dim ficheroAQueDescomprimo As String = (rutaDescarga & "/" & infoUpdate.product) & ".7z"
+
+            Application.DoEvents()
+            Process.Start(ficheroAQueDescomprimo)
+
+            Return
+        Catch ex As Exception
+
+            Return
+        Finally
+            Application.Exit()
+        End Try
     End Sub
 
     Private Sub frmUpdate_Activated(sender As Object, e As EventArgs) Handles Me.Activated

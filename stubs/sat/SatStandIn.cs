@@ -1,10 +1,14 @@
 // Stand-in for the SAT bulk-download web services, for tries and tests only: the SAT's sign-in and
 // download services can't be had here. It listens on http://127.0.0.1:PORT/ and answers the four SOAP
 // operations of Lanvalor's service references (Autentica, SolicitaDescarga, VerificaSolicitudDescarga,
-// Descargar) from the few CFDI files in data/. It checks tokens, not signatures.
+// Descargar) from the few CFDI files in data/. It checks tokens, and each request's xmldsig signature
+// against the certificate that the signature carries.
 using System.IO.Compression;
 using System.Net;
+using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography.Xml;
 using System.Text.RegularExpressions;
+using System.Xml;
 using System.Xml.Linq;
 
 public class SatStandIn
@@ -54,6 +58,8 @@ public class SatStandIn
         {
             if (!tokens.Contains(token))
                 Status(result, "300", "Usuario No Válido");
+            else if (!Signed(body.Elements().First()))
+                Status(result, "301", "XML Mal Formado");
             else if (operation == "SolicitaDescarga")
                 Request(body.Element(Des + "solicitud"), result);
             else if (operation == "VerificaSolicitudDescarga")
@@ -85,6 +91,28 @@ public class SatStandIn
     {
         result.SetAttributeValue("CodEstatus", code);
         result.SetAttributeValue("Mensaje", message);
+    }
+
+    /// <summary>
+    /// The request element on its own is the signed document (Reference URI ""); the signature is
+    /// checked with the public key of the certificate in its KeyInfo.
+    /// </summary>
+    static bool Signed(XElement request)
+    {
+        try
+        {
+            XmlDocument document = new XmlDocument { PreserveWhitespace = true };
+            document.LoadXml(request.ToString(SaveOptions.DisableFormatting));
+            XmlElement signature = document.DocumentElement["Signature", SignedXml.XmlDsigNamespaceUrl];
+            SignedXml signedXml = new SignedXml(document);
+            signedXml.LoadXml(signature);
+            string certificate = signature["KeyInfo", SignedXml.XmlDsigNamespaceUrl]["X509Data", SignedXml.XmlDsigNamespaceUrl]["X509Certificate", SignedXml.XmlDsigNamespaceUrl].InnerText;
+            return signedXml.CheckSignature(X509CertificateLoader.LoadCertificate(Convert.FromBase64String(certificate)), true);
+        }
+        catch (Exception)
+        {
+            return false;
+        }
     }
 
     void Request(XElement solicitud, XElement result)

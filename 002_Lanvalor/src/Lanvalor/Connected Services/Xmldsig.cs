@@ -36,8 +36,19 @@ namespace Lanvalor.WsDescarga
     [XmlType(Namespace = "http://www.w3.org/2000/09/xmldsig#")]
     public class ReferenceType
     {
+        [XmlArrayItem("Transform", IsNullable = false)]
+        public TransformType[] Transforms { get; set; }
         public DigestMethodType DigestMethod { get; set; }
         public byte[] DigestValue { get; set; }
+        [XmlAttribute(DataType = "anyURI")]
+        public string URI { get; set; }
+    }
+
+    [XmlType(Namespace = "http://www.w3.org/2000/09/xmldsig#")]
+    public class TransformType
+    {
+        [XmlAttribute(DataType = "anyURI")]
+        public string Algorithm { get; set; }
     }
 
     [XmlType(Namespace = "http://www.w3.org/2000/09/xmldsig#")]

@@ -2,6 +2,7 @@ using Lanvalor.WsDescarga.Downloader;
 using System;
 using System.IO;
 using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography.Xml;
 using System.ServiceModel;
 using System.ServiceModel.Channels;
 
@@ -77,8 +78,10 @@ namespace Lanvalor.WsDescarga
                     {
                         this.ProcessFile(package, num);
                     }
+                    package?.Dispose();
                 }
             }
+            downloadService.Close();
             return response;
         }
 
@@ -87,7 +90,7 @@ namespace Lanvalor.WsDescarga
             PeticionDescargaMasivaTerceros peticionDescargaMasivaTerceros = new PeticionDescargaMasivaTerceros();
             peticionDescargaMasivaTerceros.IdPaquete = packageId;
             peticionDescargaMasivaTerceros.RfcSolicitante = this.RfcSolicitante;
-            peticionDescargaMasivaTerceros.Signature = this.Signature(this.path, this.password);
+            peticionDescargaMasivaTerceros.Signature = this.Signature(this.path, this.password, peticionDescargaMasivaTerceros);
             return peticionDescargaMasivaTerceros;
         }
 
@@ -104,20 +107,19 @@ namespace Lanvalor.WsDescarga
             }
         }
 
-        public SignatureType Signature(string path, string password)
+        public SignatureType Signature(string path, string password, PeticionDescargaMasivaTerceros request)
         {
             X509Certificate2 x509Certificate = new X509Certificate2(path, password);
             SignatureType signatureType = new SignatureType();
             signatureType.SignedInfo = new SignedInfoType();
             signatureType.SignedInfo.CanonicalizationMethod = new CanonicalizationMethodType();
-            signatureType.SignedInfo.CanonicalizationMethod.Algorithm = "Algorithm";
+            signatureType.SignedInfo.CanonicalizationMethod.Algorithm = SignedXml.XmlDsigExcC14NTransformUrl;
             signatureType.SignedInfo.SignatureMethod = new SignatureMethodType();
-            signatureType.SignedInfo.SignatureMethod.Algorithm = "Algorithm";
+            signatureType.SignedInfo.SignatureMethod.Algorithm = SignedXml.XmlDsigRSASHA1Url;
             signatureType.SignedInfo.Reference = new ReferenceType();
             signatureType.SignedInfo.Reference.DigestMethod = new DigestMethodType();
-            signatureType.SignedInfo.Reference.DigestMethod.Algorithm = "Algorithm";
-            signatureType.SignedInfo.Reference.DigestValue = x509Certificate.GetCertHash();
-            signatureType.SignatureValue = x509Certificate.GetPublicKey();
+            signatureType.SignedInfo.Reference.DigestMethod.Algorithm = SignedXml.XmlDsigSHA1Url;
+            signatureType.SignatureValue = Signer.Sign(signatureType.SignedInfo, x509Certificate, request, "peticionDescarga");
             signatureType.KeyInfo = new KeyInfoType();
             signatureType.KeyInfo.X509Data = new X509DataType();
             signatureType.KeyInfo.X509Data.X509IssuerSerial = new X509IssuerSerialType();

@@ -41,6 +41,7 @@ namespace Lanvalor.WsDescarga
                 OperationContext.Current.OutgoingMessageProperties[HttpRequestMessageProperty.Name] = requestMessage;
                 answer = solicitudGeneratedService.SolicitaDescarga(SolicitudRequest());
             }
+            solicitudGeneratedService.Close();
 
             return answer;
         }
@@ -124,7 +125,7 @@ namespace Lanvalor.WsDescarga
 
             // The certificate file is opened again for each request, so path and password must
             // still be valid at this point.
-            request.Signature = new Signer(path, password).Signature();
+            request.Signature = new Signer(path, password).Signature(request);
             return request;
         }
     }

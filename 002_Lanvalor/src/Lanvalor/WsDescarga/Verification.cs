@@ -1,5 +1,6 @@
 using Lanvalor.WsDescarga.Verifier;
 using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography.Xml;
 using System.ServiceModel;
 using System.ServiceModel.Channels;
 
@@ -43,40 +44,40 @@ namespace Lanvalor.WsDescarga
 
                 answer = verificationGeneratedService.VerificaSolicitudDescarga(this.Request());
             }
+            verificationGeneratedService.Close();
 
             return answer;
         }
 
         /// <summary>
-        /// The signature is built before the id and the RFC are set. Each call reads the
-        /// certificate file again.
+        /// The signature is built after the id and the RFC are set, and covers them. Each call
+        /// reads the certificate file again.
         /// </summary>
         private VerificaSolicitudDescargaMasivaTercero Request()
         {
             VerificaSolicitudDescargaMasivaTercero request = new VerificaSolicitudDescargaMasivaTercero();
-            request.Signature = this.Signature(this.path, this.password);
             request.IdSolicitud = this.id;
             request.RfcSolicitante = this.RfcSolicitante;
+            request.Signature = this.Signature(this.path, this.password, request);
             return request;
         }
 
         /// <summary>
         /// Builds the same block as Signer.Signature. If the layout changes, keep the two in step.
         /// </summary>
-        public SignatureType Signature(string path, string password)
+        public SignatureType Signature(string path, string password, VerificaSolicitudDescargaMasivaTercero request)
         {
             X509Certificate2 x509Certificate = new X509Certificate2(path, password);
             SignatureType signatureType = new SignatureType();
             signatureType.SignedInfo = new SignedInfoType();
             signatureType.SignedInfo.CanonicalizationMethod = new CanonicalizationMethodType();
-            signatureType.SignedInfo.CanonicalizationMethod.Algorithm = "Algorithm";
+            signatureType.SignedInfo.CanonicalizationMethod.Algorithm = SignedXml.XmlDsigExcC14NTransformUrl;
             signatureType.SignedInfo.SignatureMethod = new SignatureMethodType();
-            signatureType.SignedInfo.SignatureMethod.Algorithm = "Algorithm";
+            signatureType.SignedInfo.SignatureMethod.Algorithm = SignedXml.XmlDsigRSASHA1Url;
             signatureType.SignedInfo.Reference = new ReferenceType();
             signatureType.SignedInfo.Reference.DigestMethod = new DigestMethodType();
-            signatureType.SignedInfo.Reference.DigestMethod.Algorithm = "Algorithm";
-            signatureType.SignedInfo.Reference.DigestValue = x509Certificate.GetCertHash();
-            signatureType.SignatureValue = x509Certificate.GetPublicKey();
+            signatureType.SignedInfo.Reference.DigestMethod.Algorithm = SignedXml.XmlDsigSHA1Url;
+            signatureType.SignatureValue = Signer.Sign(signatureType.SignedInfo, x509Certificate, request, "solicitud");
             signatureType.KeyInfo = new KeyInfoType();
             signatureType.KeyInfo.X509Data = new X509DataType();
             signatureType.KeyInfo.X509Data.X509IssuerSerial = new X509IssuerSerialType();
