@@ -2,7 +2,7 @@
 ' actualizaciones (dirección base en actualizar.exe.config) y la carpeta de descarga.
 Module Actualizacion
 
-    Public Structure Solicitud
+    Public Structure DatosSolicitud
         Public tipo As String
         Public version As String
     End Structure
@@ -12,7 +12,7 @@ Module Actualizacion
         Public lastversion As String
     End Structure
 
-    Public depurador As Solicitud
+    Public solicitud As DatosSolicitud
     Public infoUpdate As InfoActualizacion
     Public mainPath As String = ""
     Public datosDescarga As String = ""
@@ -21,11 +21,11 @@ Module Actualizacion
     ' El paquete se descarga y descomprime junto a actualizar.exe
     Public rutaDescarga As String = Application.StartupPath
 
-    ' Lee StartupFilePath (updateversion.xml) en depurador
+    ' Lee StartupFilePath (updateversion.xml) en solicitud
     Public Sub LeerSolicitud()
-        Dim solicitud = LeerXML(StartupFilePath)
-        depurador.tipo = solicitud("tipo").InnerText
-        depurador.version = solicitud("version").InnerText
+        Dim datos = LeerXML(StartupFilePath)
+        solicitud.tipo = datos("tipo").InnerText
+        solicitud.version = datos("version").InnerText
     End Sub
 
     ' Lee mainPath & datosDescarga del servidor en infoUpdate

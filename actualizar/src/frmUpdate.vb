@@ -9,8 +9,8 @@ Public Class frmUpdate
     ' Objeto descarga
     Private WithEvents Descarga As New WebClient
 
-    ' Super nombre :v
-    Dim NOMBRE_DE_EXTENSION As String = "update.zip"
+    ' Zip descargado
+    Dim NOMBRE_DEL_ZIP As String = "update.zip"
 
     Private Sub frmUpdate_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         StatusLabel.Text = ""
@@ -25,7 +25,7 @@ Public Class frmUpdate
         End If
         Eliminar(StartupFilePath)
 
-        If Trim(depurador.tipo) = "" Then
+        If Trim(solicitud.tipo) = "" Then
             Me.Hide()
             Application.Exit()
 
@@ -33,12 +33,12 @@ Public Class frmUpdate
         End If
         Me.Show()
 
-        If (depurador.tipo = "app") Then
+        If (solicitud.tipo = "app") Then
 
             mainPath = "apps/"
             dataFile = "downloadapps.xml"
 
-            StatusLabel.Text = "App: " & depurador.version
+            StatusLabel.Text = "App: " & solicitud.version
 
             datosDescarga = "upgradeversion.xml"
         Else
@@ -64,7 +64,7 @@ Public Class frmUpdate
         Try
             ProgressBar.Show()
 
-            DescargarArchivo(dataFile, rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
+            DescargarArchivo(dataFile, rutaDescarga & "/" & NOMBRE_DEL_ZIP)
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
@@ -86,18 +86,16 @@ Public Class frmUpdate
     ' El archivo está completo y cerrado sólo cuando termina la descarga
     Private Sub Descarga_DownloadFileCompleted(sender As Object, e As ComponentModel.AsyncCompletedEventArgs) Handles Descarga.DownloadFileCompleted
         Try
-            If File.Exists(rutaDescarga & "/" & NOMBRE_DE_EXTENSION) Then
+            If File.Exists(rutaDescarga & "/" & NOMBRE_DEL_ZIP) Then
 
-                UnZip(rutaDescarga & "/" & NOMBRE_DE_EXTENSION, rutaDescarga)
+                UnZip(rutaDescarga & "/" & NOMBRE_DEL_ZIP, rutaDescarga)
 
-                File.Delete(rutaDescarga & "/" & NOMBRE_DE_EXTENSION)
+                File.Delete(rutaDescarga & "/" & NOMBRE_DEL_ZIP)
 
             End If
 
-            Dim ficheroAQueDescomprimo As String = (rutaDescarga & "/" & infoUpdate.product) & ".7z"
-
             Application.DoEvents()
-            Process.Start(ficheroAQueDescomprimo)
+            Process.Start(rutaDescarga & "/" & infoUpdate.product & ".7z")
 
             Return
         Catch ex As Exception
@@ -109,7 +107,7 @@ Public Class frmUpdate
     End Sub
 
     Private Sub frmUpdate_Activated(sender As Object, e As EventArgs) Handles Me.Activated
-        If (depurador.tipo = "") Then
+        If (solicitud.tipo = "") Then
             Me.Hide()
             Close()
         End If
