@@ -20,7 +20,7 @@ namespace sat_ws
         {
             try
             {
-                byte[] array = null;
+                byte[] pfx = null;
                 X509Certificate2 x509Certificate2 = new X509Certificate2(Convert.FromBase64String(cerText));
                 // keyText must be an encrypted PKCS#8 key. A wrong keyPass throws here and ends in
                 // the null return.
@@ -39,11 +39,11 @@ namespace sat_ws
                 using (MemoryStream memoryStream = new MemoryStream())
                 {
                     pkcs12Store.Save(memoryStream, keyPass.ToCharArray(), new SecureRandom());
-                    array = memoryStream.ToArray();
+                    pfx = memoryStream.ToArray();
                 }
                 // Re-encodes the saved store with definite-length DER. This uses the same password
                 // as the Save call.
-                return Pkcs12Utilities.ConvertToDefiniteLength(array, keyPass.ToCharArray());
+                return Pkcs12Utilities.ConvertToDefiniteLength(pfx, keyPass.ToCharArray());
             }
             catch (Exception ex)
             {

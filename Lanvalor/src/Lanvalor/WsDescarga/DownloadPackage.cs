@@ -55,34 +55,32 @@ namespace Lanvalor.WsDescarga
             DescargaMasivaTercerosServiceClient downloadService = new DescargaMasivaTercerosServiceClient();
             X509Certificate2 certificate = new X509Certificate2(this.path, this.password);
             downloadService.ClientCredentials.ClientCertificate.Certificate = certificate;
-            RespuestaDescargaMasivaTercerosSalida response = null;
             // The Authorization header must be set inside this scope, because outgoing message
             // properties apply only to calls made while the scope is active.
-            using (new OperationContextScope((IContextChannel)downloadService.InnerChannel))
+            using (new OperationContextScope(downloadService.InnerChannel))
             {
                 HttpRequestMessageProperty value = new HttpRequestMessageProperty();
                 value.Headers["Authorization"] = "WRAP access_token=\"" + this.token + "\"";
                 OperationContext.Current.OutgoingMessageProperties[HttpRequestMessageProperty.Name] = value;
-                int num = 0;
-                string[] array = this.packages;
-                foreach (string val in array)
+                int serie = 0;
+                foreach (string packageId in this.packages)
                 {
                     Stream package;
-                    RespuestaDescargaMasivaTerceros answer = downloadService.Descargar(this.Request(val.ToString()), out package);
+                    RespuestaDescargaMasivaTerceros answer = downloadService.Descargar(this.Request(packageId), out package);
                     this.CodEstatus = answer.CodEstatus;
                     this.Mensaje = answer.Mensaje;
                     // The counter goes up for every package, including ones not saved. A skipped
                     // package leaves a gap in the file numbers, such as files 1 and 3 without 2.
-                    num++;
+                    serie++;
                     if (answer.CodEstatus == "5000")
                     {
-                        this.ProcessFile(package, num);
+                        this.ProcessFile(package, serie);
                     }
                     package?.Dispose();
                 }
             }
             downloadService.Close();
-            return response;
+            return null;
         }
 
         private PeticionDescargaMasivaTerceros Request(string packageId)

@@ -29,7 +29,7 @@ namespace Lanvalor.WsDescarga
     /// </summary>
     public SignatureType Signature(SolicitudDescargaMasivaTercero request)
     {
-      X509Certificate2 lcOCertificado = new X509Certificate2(path, password);
+      X509Certificate2 certificate = new X509Certificate2(path, password);
       
       SignatureType signature = new SignatureType();
       signature.SignedInfo = new SignedInfoType();
@@ -42,13 +42,13 @@ namespace Lanvalor.WsDescarga
       signature.SignedInfo.Reference.DigestMethod.Algorithm = SignedXml.XmlDsigSHA1Url;
       // The digest and the signature value cover the request, signed with the certificate's private
       // key; the issuer, serial and raw certificate are copied into KeyInfo.
-      signature.SignatureValue = Sign(signature.SignedInfo, lcOCertificado, request, "solicitud");
+      signature.SignatureValue = Sign(signature.SignedInfo, certificate, request, "solicitud");
       signature.KeyInfo = new KeyInfoType();
       signature.KeyInfo.X509Data = new X509DataType();
       signature.KeyInfo.X509Data.X509IssuerSerial = new X509IssuerSerialType();
-      signature.KeyInfo.X509Data.X509IssuerSerial.X509IssuerName = lcOCertificado.IssuerName.Name;
-      signature.KeyInfo.X509Data.X509IssuerSerial.X509SerialNumber = lcOCertificado.GetSerialNumberString();
-      signature.KeyInfo.X509Data.X509Certificate = lcOCertificado.RawData;
+      signature.KeyInfo.X509Data.X509IssuerSerial.X509IssuerName = certificate.IssuerName.Name;
+      signature.KeyInfo.X509Data.X509IssuerSerial.X509SerialNumber = certificate.GetSerialNumberString();
+      signature.KeyInfo.X509Data.X509Certificate = certificate.RawData;
 
       return signature;
     }
